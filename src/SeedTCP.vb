@@ -51,10 +51,41 @@ Public Class SeedTCP
     End Sub
 
     ''' <summary>
-    ''' Polls every 50 ms for up to RECONNECTION_TIMEOUT_MS, about 61 polls, before returning
-    ''' CONNECTION_TIMEOUT.
+    ''' Makes the command ring and the response queue anew, connects within msTimeout and starts
+    ''' the two threads, so Connect works again after Disconnect.
     ''' </summary>
-    Private Function Reconnect() As Integer
+    Public Function Connect(ByVal Host As String, ByVal Port As Integer, ByVal msTimeout As Integer) As Integer
+        Me.HostAddress = Host
+        Me.HostPort = Port
+
+        QueueLock = New Object
+        CommandQueue = New cmdQueue
+        ReDim CommandQueue.Command(Me.CmdQueueLen - 1)
+        For i As Integer = 0 To (Me.CmdQueueLen - 1)
+            CommandQueue.Command(i) = New cmd(Me.CmdLen)
+        Next
+        ResponseQueue = Queue.Synchronized(New Queue)
+
+        Dim ErrCode As Integer = Reconnect(msTimeout)
+        If ErrCode <> CONNECTION_SUCCESS Then Return ErrCode
+
+        cmdThreadCancelRequest = False
+        cmdResThreadCancelRequest = False
+        cmdThread = New Thread(AddressOf CommandManager)
+        cmdThread.IsBackground = True
+        cmdResThread = New Thread(AddressOf CommandResponseManager)
+        cmdResThread.IsBackground = True
+        cmdResThread.Start()
+        cmdThread.Start()
+
+        Return CONNECTION_SUCCESS
+    End Function
+
+    ''' <summary>
+    ''' Polls every 50 ms for up to msTimeout, by default RECONNECTION_TIMEOUT_MS with about 61
+    ''' polls, before returning CONNECTION_TIMEOUT.
+    ''' </summary>
+    Private Function Reconnect(Optional ByVal msTimeout As Integer = RECONNECTION_TIMEOUT_MS) As Integer
         Dim ElapsedTime As Integer = 0
 
         ' The old stream or client may already be closed or Nothing. Errors are ignored here so a
@@ -74,7 +105,7 @@ Public Class SeedTCP
             While Not Client.Connected
                 Thread.Sleep(50)
                 ElapsedTime += 50
-                If (ElapsedTime > RECONNECTION_TIMEOUT_MS) Then
+                If (ElapsedTime > msTimeout) Then
                     Client.Close()
                     Connected = False
                     Return CONNECTION_TIMEOUT
@@ -217,7 +248,7 @@ Public Class SeedTCP
                     Stream.Write(CommandQueue.Command(CommandQueue.rIdx).Data, 0, Me.CmdLen)
                     ' The reply is read into the command's own Data slot, replacing the bytes just
                     ' sent.
-                    Stream.Read(CommandQueue.Command(CommandQueue.rIdx).Data, 0, Me.CmdLen)
+                    Stream.ReadExactly(CommandQueue.Command(CommandQueue.rIdx).Data, 0, Me.CmdLen)
 
                 Catch ex As Exception
                     ' Reconnect returns 0 on success, so this branch runs when reconnection
