@@ -160,7 +160,11 @@ Public Class mSeedTCPTests
         Assert.False(Seed.IsConnected(0))
         Assert.Equal(0, Seed.Disconnect(0))
         Assert.Equal(0, Seed.Connect(0, "127.0.0.1", Device.Port, 1000))
-        Assert.True(Seed.IsConnected(0))
+        For i As Integer = 1 To 5
+            NextResponse()
+        Next
+        Assert.Equal(0, Seed.SendCommand(0, {9, 9, 9, 9}, 1000, False, False))
+        Assert.Equal(New Byte() {10, 10, 10, 10}, NextResponse().Item2)
     End Sub
 
 End Class
