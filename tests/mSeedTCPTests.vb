@@ -86,10 +86,12 @@ Public Class mSeedTCPTests
 
     <Fact>
     Public Sub ConnectSucceedsOnlyWhereTheDeviceListens()
-        ConnectAll(2)
+        NrConnections = 1
+        Assert.Equal(0, Seed.Init(1, 4, 8))
+        Assert.Equal(1, Seed.Connect(0, "127.0.0.1", ClosedPort(), 200))
+        Assert.False(Seed.IsConnected(0))
+        Assert.Equal(0, Seed.Connect(0, "127.0.0.1", Device.Port, 1000))
         Assert.True(Seed.IsConnected(0))
-        Assert.Equal(1, Seed.Connect(1, "127.0.0.1", ClosedPort(), 200))
-        Assert.False(Seed.IsConnected(1))
     End Sub
 
     <Fact>

@@ -20,19 +20,18 @@ Public Class Device
     ''' Port 0 takes a free port, which Port then tells.
     ''' </summary>
     Public Sub Start(ByVal ListenPort As Integer)
-        Dim Lst As New TcpListener(IPAddress.Loopback, ListenPort)
-        Lst.Start()
-        Listener = Lst
-        _Port = CType(Lst.LocalEndpoint, IPEndPoint).Port
-        Dim AcceptThread As New Thread(Sub() AcceptLoop(Lst))
+        Listener = New TcpListener(IPAddress.Loopback, ListenPort)
+        Listener.Start()
+        _Port = CType(Listener.LocalEndpoint, IPEndPoint).Port
+        Dim AcceptThread As New Thread(AddressOf AcceptLoop)
         AcceptThread.IsBackground = True
         AcceptThread.Start()
     End Sub
 
-    Private Sub AcceptLoop(ByVal Lst As TcpListener)
+    Private Sub AcceptLoop()
         Try
             While True
-                Dim Client As TcpClient = Lst.AcceptTcpClient()
+                Dim Client As TcpClient = Listener.AcceptTcpClient()
                 SyncLock Clients
                     Clients.Add(Client)
                 End SyncLock
