@@ -100,18 +100,23 @@ Public Class SeedScan
         Try
             pingSender.SendAsync(Host, Timeout, Nothing)
         Catch ex As Exception
+            pingSender.Dispose()
             Interlocked.Increment(NrHostPinged)
         End Try
 
     End Sub
 
     Private Sub OnPingCompletion(ByVal HostIdx As Object, ByVal EventArgs As PingCompletedEventArgs)
+        ' The lock keeps two replies that complete together from writing the same slot.
+        SyncLock PingedList
             If (EventArgs.Reply IsNot Nothing AndAlso EventArgs.Reply.Status = IPStatus.Success) Then
                 PingedList(NrHostPinged) = EventArgs.Reply.Address.ToString()
             Else
                 PingedList(NrHostPinged) = ""
             End If
             Interlocked.Increment(NrHostPinged)
+        End SyncLock
+        CType(HostIdx, Ping).Dispose()
     End Sub
 
     Private Function TryConnect(ByVal Host As String, ByVal Port As Integer, ByVal msTimeout As Integer) As Integer

@@ -52,9 +52,11 @@ Public Class SeedTCP
 
     ''' <summary>
     ''' Makes the command ring and the response queue anew, connects within msTimeout and starts
-    ''' the two threads, so Connect works again after Disconnect.
+    ''' the two threads, so Connect works again after Disconnect. A connection still open is
+    ''' first closed through Disconnect, so its threads never serve the new ring beside new ones.
     ''' </summary>
     Public Function Connect(ByVal Host As String, ByVal Port As Integer, ByVal msTimeout As Integer) As Integer
+        Disconnect()
         Me.HostAddress = Host
         Me.HostPort = Port
 
@@ -116,6 +118,7 @@ Public Class SeedTCP
             Connected = True
 
         Catch ex As Exception
+            Connected = False
             Return CONNECTION_FAILED
         End Try
 

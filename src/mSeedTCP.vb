@@ -63,13 +63,15 @@ Public Class mSeedTCP
         Dim HList() As String = HostList
         Dim ScanExec As New SeedScan()
 
+        ' The handler is attached before the scan starts, so a scan that ends at once still
+        ' raises ScanResponse.
+        If Blocking = False Then AddHandler ScanExec.Completed, AddressOf ScanCompletionHandler
         ScanExec.StartAsync(HList, Port, msTimeout)
 
         If Blocking = True Then
             ' Returns only after every host has been pinged and probed.
             Return ScanExec.WaitScanCompletion()
         Else
-            AddHandler ScanExec.Completed, AddressOf ScanCompletionHandler
             Dim Completed(0) As String
             Completed(0) = "SCAN_IN_PROGRESS"
             Return Completed

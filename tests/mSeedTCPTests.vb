@@ -82,6 +82,10 @@ Public Class mSeedTCPTests
         Assert.Equal({"SCAN_IN_PROGRESS"}, Seed.Scan(Hosts, Device.Port, 500, False))
         Assert.True(Scans.TryTake(Found, WAIT_MS), "no ScanResponse came")
         Assert.Equal({"127.0.0.1"}, Found)
+        ' An empty list ends at once; its ScanResponse must still come.
+        Assert.Equal({"SCAN_IN_PROGRESS"}, Seed.Scan(New String() {}, Device.Port, 500, False))
+        Assert.True(Scans.TryTake(Found, WAIT_MS), "no ScanResponse came for an empty list")
+        Assert.Equal({""}, Found)
     End Sub
 
     <Fact>
@@ -92,6 +96,14 @@ Public Class mSeedTCPTests
         Assert.False(Seed.IsConnected(0))
         Assert.Equal(0, Seed.Connect(0, "127.0.0.1", Device.Port, 1000))
         Assert.True(Seed.IsConnected(0))
+        ' Connect on a connected index: one pair of threads alone serves the ring, so each
+        ' command is answered once and in order.
+        Assert.Equal(0, Seed.Connect(0, "127.0.0.1", Device.Port, 1000))
+        For Value As Byte = 1 To 40
+            Assert.Equal(0, Seed.SendCommand(0, {Value, 0, 0, 0}, 1000, False, False))
+        Next
+        Assert.Equal(0, Seed.Disconnect(0))
+        Assert.Equal(Enumerable.Range(2, 40).Select(Function(V) CByte(V)), Responses.Select(Function(R) R.Item2(0)))
     End Sub
 
     <Fact>
