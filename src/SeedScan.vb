@@ -106,7 +106,7 @@ Public Class SeedScan
 
     End Sub
 
-    Private Sub OnPingCompletion(ByVal HostIdx As Object, ByVal EventArgs As PingCompletedEventArgs)
+    Private Sub OnPingCompletion(ByVal Sender As Object, ByVal EventArgs As PingCompletedEventArgs)
         ' The lock keeps two replies that complete together from writing the same slot.
         SyncLock PingedList
             If (EventArgs.Reply IsNot Nothing AndAlso EventArgs.Reply.Status = IPStatus.Success) Then
@@ -116,7 +116,7 @@ Public Class SeedScan
             End If
             Interlocked.Increment(NrHostPinged)
         End SyncLock
-        CType(HostIdx, Ping).Dispose()
+        CType(Sender, Ping).Dispose()
     End Sub
 
     Private Function TryConnect(ByVal Host As String, ByVal Port As Integer, ByVal msTimeout As Integer) As Integer
