@@ -60,13 +60,12 @@ Public Class mSeedTCP
                          ByVal msTimeout As Integer,
                          ByVal Blocking As Boolean) As String() Implements _mSeedTCP.Scan
 
-        Dim HList() As String = HostList
         Dim ScanExec As New SeedScan()
 
         ' The handler is attached before the scan starts, so a scan that ends at once still
         ' raises ScanResponse.
         If Blocking = False Then AddHandler ScanExec.Completed, AddressOf ScanCompletionHandler
-        ScanExec.StartAsync(HList, Port, msTimeout)
+        ScanExec.StartAsync(HostList, Port, msTimeout)
 
         If Blocking = True Then
             ' Returns only after every host has been pinged and probed.
