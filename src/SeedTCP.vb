@@ -162,7 +162,7 @@ Public Class SeedTCP
 
         Dim wIdx As Integer
 
-        Dim ErrCode As Integer = 0
+        Dim ErrCode As Integer = COMMAND_SUCCESS
 
         ' The lock is held for the whole call, including the blocking waits, so other senders on
         ' this connection wait until a blocking command has its reply.
